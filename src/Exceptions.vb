@@ -1,0 +1,3 @@
+Public Class Exceptions
+    Property Errors As List(Of W_Error)
+End Class
