@@ -676,7 +676,7 @@ Public Class CommonUtility
 
             If poQueryString IsNot Nothing Then
                 For Each loQuery In poQueryString
-                    loRequest.AddQueryParameter(RestSharp.Extensions.MonoHttp.HttpUtility.UrlEncode(loQuery.Key.Trim), RestSharp.Extensions.MonoHttp.HttpUtility.UrlEncode(loQuery.Value.Trim))
+                    loRequest.AddQueryParameter(loQuery.Key.Trim, loQuery.Value.Trim)
                 Next
             End If
 
