@@ -35,7 +35,7 @@ Public Class JWTAuthenticationAttribute
                 Exit Try
             End If
 
-            If actionContext.Request.Headers.GetValues("CompanyId") Is Nothing Then
+            If Not actionContext.Request.Headers.Contains("CompanyId") Then
                 loEx.Add("01a", "Token not complete")
                 Exit Try
             End If
@@ -43,7 +43,7 @@ Public Class JWTAuthenticationAttribute
             lcCoId = actionContext.Request.Headers.GetValues("CompanyId").First().Trim()
 
 
-            If actionContext.Request.Headers.GetValues("UserId") Is Nothing Then
+            If Not actionContext.Request.Headers.Contains("UserId") Then
                 loEx.Add("01b", "Token not complete")
                 Exit Try
             End If
@@ -174,7 +174,7 @@ Public Class JWTAuthenticationAttribute
                 Exit Try
             End If
 
-            If loRolerepo.Actions(lcFullName).Contains(lcRole) = False Then
+            If loRolerepo.Actions(lcFullName).Contains(lcRole.ToLower) = False Then
                 loEx.Add("forbidden", "Not Authorized for action " + lcFullName)
                 Exit Try
             End If

@@ -34,7 +34,7 @@ Public Class MISAuthenticationAttribute
             Dim llcToken As String = actionContext.Request.Headers.Authorization.ToString().Trim
 
 
-            If actionContext.Request.Headers.GetValues("CompanyId") Is Nothing Then
+            If Not actionContext.Request.Headers.Contains("CompanyId") Then
                 loEx.Add("01a", "Token not complete")
                 Exit Try
             End If
