@@ -50,10 +50,14 @@ Public Class FilterTests
         Return New TokenController().Jwt("rcd", pcUserId, pcRole)
     End Function
 
-    Private Function OrdersAuthorized(pcAction As String, pcToken As String, Optional pcUserId As String = "tom") As HttpActionContext
-        Dim loContext = Context(GetType(OrdersController), pcAction, "Authorization", pcToken, "CompanyId", "rcd", "UserId", pcUserId)
-        Call New ExampleJwtAttribute().OnAuthorization(loContext)
+    Private Function Authorized(poFilter As AuthorizationFilterAttribute, poController As Type, pcAction As String, ParamArray paHeaders() As String) As HttpActionContext
+        Dim loContext = Context(poController, pcAction, paHeaders)
+        poFilter.OnAuthorization(loContext)
         Return loContext
+    End Function
+
+    Private Function OrdersAuthorized(pcAction As String, pcToken As String, Optional pcUserId As String = "tom") As HttpActionContext
+        Return Authorized(New ExampleJwtAttribute, GetType(OrdersController), pcAction, "Authorization", pcToken, "CompanyId", "rcd", "UserId", pcUserId)
     End Function
 
     ' A token of rcd/tom without role, signed as R_GenerateToken signs, that expired some minutes ago.
@@ -75,8 +79,7 @@ Public Class FilterTests
     <InlineData("01a", "Authorization", "x.y.z")>
     <InlineData("01b", "Authorization", "x.y.z", "CompanyId", "rcd")>
     Public Sub Jwt_MissingHeaders(pcCode As String, ParamArray paHeaders() As String)
-        Dim loContext = Context(GetType(OrdersController), "List", paHeaders)
-        Call New ExampleJwtAttribute().OnAuthorization(loContext)
+        Dim loContext = Authorized(New ExampleJwtAttribute, GetType(OrdersController), "List", paHeaders)
         Assert.Equal(HttpStatusCode.Unauthorized, loContext.Response.StatusCode)
         Assert.Equal(pcCode, Codes(loContext))
     End Sub
@@ -115,9 +118,7 @@ Public Class FilterTests
     End Sub
 
     Private Function ReportAuthorized(ParamArray paHeaders() As String) As HttpActionContext
-        Dim loContext = Context(GetType(ReportController), "Show", paHeaders)
-        Call New ExampleMisAttribute().OnAuthorization(loContext)
-        Return loContext
+        Return Authorized(New ExampleMisAttribute, GetType(ReportController), "Show", paHeaders)
     End Function
 
     <Fact>
