@@ -78,7 +78,7 @@ Public Class ReportController
     Inherits ApiController
 
     <HttpGet>
-    Public Function Show() As String
-        Return $"{ActionContext.ActionArguments("userid")} {ActionContext.ActionArguments("encryptkey")}"
+    Public Function Show(Optional userid As String = "", Optional encryptkey As String = "") As String
+        Return $"{userid} {encryptkey}"
     End Function
 End Class

@@ -9,6 +9,7 @@ Imports System.Net.Http
 
 Public Class MISAuthenticationAttribute
     Inherits AuthorizationFilterAttribute
+    Implements IActionFilter
 
     Private _Authorizator As R_IMISAuthorizationService
 
@@ -61,6 +62,7 @@ Public Class MISAuthenticationAttribute
 
                 CType(actionContext.ActionArguments, Dictionary(Of String, Object)).Item("userid") = loParameter.UserId.Trim
                 CType(actionContext.ActionArguments, Dictionary(Of String, Object)).Item("encryptkey") = loResult.EncryptKey.Trim
+                actionContext.Request.Properties(GetType(MISAuthenticationAttribute).FullName) = New Dictionary(Of String, Object)(actionContext.ActionArguments)
 
 
             Catch ex As Exception
@@ -88,6 +90,17 @@ Public Class MISAuthenticationAttribute
 
         Logger.Log.Debug("end")
     End Sub
+
+    ' Parameter binding runs after authorization: set the token's userid and encryptkey again before the action.
+    Public Function ExecuteActionFilterAsync(actionContext As HttpActionContext, cancellationToken As Threading.CancellationToken, continuation As Func(Of Threading.Tasks.Task(Of HttpResponseMessage))) As Threading.Tasks.Task(Of HttpResponseMessage) Implements IActionFilter.ExecuteActionFilterAsync
+        Dim loArguments As Object = Nothing
+        If actionContext.Request.Properties.TryGetValue(GetType(MISAuthenticationAttribute).FullName, loArguments) Then
+            For Each loArgument As KeyValuePair(Of String, Object) In loArguments
+                actionContext.ActionArguments(loArgument.Key) = loArgument.Value
+            Next
+        End If
+        Return continuation()
+    End Function
 
 
 End Class

@@ -4,7 +4,7 @@ Imports System.Security.Claims
 Imports R_Common
 
 Public Class R_TokenManager
-    Private Shared __Secret As String = "PLACEHOLDERJWTSECRETBASE64KEYPLACEHOLDER0000"
+    Private Shared __Secret As String = Configuration.ConfigurationManager.AppSettings("R_TokenManagerSecret")
 
     Public Shared Function R_GenerateToken(psCredential As R_TokenCredential) As String
         Dim tokenHandler = New JwtSecurityTokenHandler()

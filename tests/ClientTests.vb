@@ -97,6 +97,7 @@ Public Class ClientTests
     Public Sub C5_FormHelpers()
         Dim loMapper As New Specialized.NameValueCollection From {{"name", "full_name"}}
         Assert.Equal("full_name=A+B&Age=3", ConvertModelToPostData("{""Name"":""A B"",""Age"":""3""}", loMapper))
+        Assert.Equal("full_name=&Age=3", ConvertModelToPostData("{""Name"":null,""Age"":""3""}", loMapper))
         Assert.Equal("full_name=A+B&Age=3", ConvertModelToPostData(New Person With {.Name = "A B", .Age = 3}, loMapper))
 
         Dim loNV = ConvertModelToNameValue(New Person With {.Name = "A B", .Age = 3}, loMapper)
@@ -104,6 +105,8 @@ Public Class ClientTests
         Assert.Equal("<html><body onload='document.forms[""form""].submit()'><form name='form' action='http://x/pay' method='post'>" +
                      "<input type='hidden' name='full_name' value='A B' /><input type='hidden' name='Age' value='3' /></form></body></html>",
                      BuildFormPost(loNV, "http://x/pay"))
+        Assert.Contains("action='http://x/pay?a=1&amp;b=2' method='post'><input type='hidden' name='note' value='O&#39;Neil &lt;b>' />",
+                        BuildFormPost(New Specialized.NameValueCollection From {{"note", "O'Neil <b>"}}, "http://x/pay?a=1&b=2"))
 
         Dim loPerson = ConvertFormCollectionToModel(Of Person)(New Specialized.NameValueCollection From {{"full_name", "Cy"}, {"age", "12"}},
                                                                New Specialized.NameValueCollection From {{"full_name", "Name"}})
@@ -141,6 +144,10 @@ Public Class ClientTests
         _Server.ReplyBody = ""
         loEx = Assert.Throws(Of R_Exception)(Function() R_APIRequestBody(_Server.Url, "api/x"))
         Assert.Equal("404", loEx.ErrorList.First().ErrNo)
+
+        _Server.ReplyStatus = 201
+        _Server.ReplyBody = "{""Id"":7}"
+        Assert.Equal(_Server.ReplyBody, R_APIRequestBody(_Server.Url, "api/x", E_APIMethod.POST_MODE))
     End Sub
 
     <Fact>
@@ -158,5 +165,6 @@ Public Class ClientTests
         Assert.Matches("name=""doc""; filename=""a.txt""\s+Content-Type: text/plain\s+file text\s", _Server.Body)
         Assert.Equal(_Server.ReplyBody, R_APIPostMultiPartBody(_Server.Url, "api/upload", New Dictionary(Of String, Object) From {{"a", "1"}}, poQueryString:=New Dictionary(Of String, String) From {{"q", "a b&c"}}))
         Assert.Equal("/api/upload?q=a%20b%26c", _Server.PathAndQuery)
+        Assert.Throws(Of R_Exception)(Function() R_APIPostMultiPart("api", "upload", loParameters))
     End Sub
 End Class

@@ -127,6 +127,14 @@ Public Class FilterTests
         Assert.Null(loContext.Response)
         Assert.Equal("tom", loContext.ActionArguments("userid"))
         Assert.False(String.IsNullOrEmpty(CStr(loContext.ActionArguments("encryptkey"))))
+
+        ' through the pipeline, where parameter binding follows authorization: the token's user, not the query's
+        Dim loRequest As New HttpRequestMessage(HttpMethod.Get, "http://localhost/api/report/show?userid=ann")
+        loRequest.Headers.TryAddWithoutValidation("Authorization", New TokenController().Mis("tom", "Tom"))
+        loRequest.Headers.Add("CompanyId", "rcd")
+        Using loClient As New HttpClient(New HttpServer(_Config))
+            Assert.Equal($"""tom {loContext.ActionArguments("encryptkey")}""", loClient.SendAsync(loRequest).Result.Content.ReadAsStringAsync().Result)
+        End Using
     End Sub
 
     <Fact>

@@ -2,6 +2,21 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports log4net.Appender
+Imports Xunit.Abstractions
+Imports Xunit.Sdk
+
+<Assembly: TestFramework("R_Web.API.Tests.WebTestFramework", "RWebAPI.Tests")>
+
+' R_TokenManager reads its key from the domain's settings (the example's Web.config) once: before any test,
+' as System.Web's configuration, which takes over once a test uses System.Web, doesn't hold them.
+Public Class WebTestFramework
+    Inherits XunitTestFramework
+
+    Public Sub New(poSink As IMessageSink)
+        MyBase.New(poSink)
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(R_TokenManager).TypeHandle)
+    End Sub
+End Class
 
 ' A small HTTP server on 127.0.0.1 for the client tests: records one request, answers as set.
 Public Class TestServer

@@ -378,7 +378,7 @@ Public Class CommonUtility
                     lcItemKey = poMapper.Item(lcField)
                 End If
             End If
-            Dim item As String = HttpUtility.UrlEncode(loItem.Value.Trim)
+            Dim item As String = HttpUtility.UrlEncode(If(loItem.Value, "").Trim)
             lcPostData += IIf(String.IsNullOrWhiteSpace(lcPostData), "", "&") & lcItemKey.Trim & "=" & item.Trim
         Next
 
@@ -444,7 +444,7 @@ Public Class CommonUtility
         ' Loop through the Querystring Collection
         Dim loStringBuilder As New StringBuilder()
         For Each lcKey In loPar
-            loStringBuilder.AppendFormat("<input type='hidden' name='{0}' value='{1}' />", lcKey, loPar(lcKey))
+            loStringBuilder.AppendFormat("<input type='hidden' name='{0}' value='{1}' />", HttpUtility.HtmlAttributeEncode(lcKey), HttpUtility.HtmlAttributeEncode(loPar(lcKey)))
         Next
 
         Return BuildFormPost(loStringBuilder.ToString, pcUrl)
@@ -455,8 +455,8 @@ Public Class CommonUtility
         Dim loStringBuilder As New StringBuilder()
         loStringBuilder.Append("<html>")
         loStringBuilder.AppendFormat("<body onload='document.forms[""form""].submit()'>")
-        loStringBuilder.AppendFormat("<form name='form' action='{0}' method='post'>", pcUrl)
-        loStringBuilder.AppendFormat(lcPar)
+        loStringBuilder.AppendFormat("<form name='form' action='{0}' method='post'>", HttpUtility.HtmlAttributeEncode(pcUrl))
+        loStringBuilder.Append(lcPar)
         loStringBuilder.Append("</form></body></html>")
 
         Return loStringBuilder.ToString
@@ -571,7 +571,7 @@ Public Class CommonUtility
             loRequest.Timeout = 50000
             loRtn = loClient.Execute(loRequest)
 
-            If loRtn.StatusCode <> Net.HttpStatusCode.OK Then
+            If loRtn.StatusCode < 200 OrElse loRtn.StatusCode >= 300 Then
                 If loRtn.Content.ToLower.Contains("errors") OrElse loRtn.Content.ToLower.Contains("error") Then
                     If Not plErrorOnBody Then loError.Add("Content", loRtn.Content)
                 Else
@@ -697,7 +697,7 @@ Public Class CommonUtility
 
             loRtn = loClient.Execute(loRequest)
 
-            If loRtn.StatusCode <> Net.HttpStatusCode.OK Then
+            If loRtn.StatusCode < 200 OrElse loRtn.StatusCode >= 300 Then
                 If plErrorOnBody Then
                     Exit Try
                 Else
@@ -720,6 +720,7 @@ Public Class CommonUtility
                 End If
             End If
         Catch ex As Exception
+            loError.Add(ex)
         End Try
 
         loError.ThrowExceptionIfErrors()
