@@ -11,7 +11,7 @@ Public Class R_TokenManager
         Dim key = New SymmetricSecurityKey(Convert.FromBase64String(__Secret))
         Dim tokenDescriptor As SecurityTokenDescriptor
 
-        Dim signingCredentials = New SigningCredentials(key, "http://www.w3.org/2001/04/xmldsig-more#hmac-sha256")
+        Dim signingCredentials = New SigningCredentials(key, SecurityAlgorithms.HmacSha256Signature)
 
 
         Dim lcKeyEncrypt As String = R_Utility.Decrypt(KeyEncryptor.KeyEncryptorClass.GetKeyEncryptor(), R_Utility.Decrypt(KeyEncryptor.KeyEncryptorClass._Uyah, "Sollania"))

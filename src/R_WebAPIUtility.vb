@@ -39,7 +39,7 @@ Public Class R_WebAPIUtility
         ' Key bytes here are UTF-8 of the raw secret, unlike R_GenerateToken, which uses the
         ' per-company key.
         Dim sy As New SymmetricSecurityKey(UTF8Encoding.UTF8.GetBytes(pcSecretKey))
-        Dim sign As SigningCredentials = New SigningCredentials(sy, "http://www.w3.org/2001/04/xmldsig-more#hmac-sha256")
+        Dim sign As SigningCredentials = New SigningCredentials(sy, SecurityAlgorithms.HmacSha256Signature)
 
         Dim heading As JwtHeader = New JwtHeader(sign)
         ' The header built from the credentials carries the algorithm URI, so it is set to the
@@ -69,7 +69,7 @@ Public Class R_WebAPIUtility
         ' Encoding.Default), or no issued token will validate.
         symmetricKey = New SymmetricSecurityKey(Encoding.Default.GetBytes(GetCompanyUserSecretKey(_TokenParameter.SecretCode, _TokenParameter.CoId, _TokenParameter.UserId)))
         tokenHandler = New JwtSecurityTokenHandler()
-        signInCredential = New SigningCredentials(symmetricKey, "http://www.w3.org/2001/04/xmldsig-more#hmac-sha256")
+        signInCredential = New SigningCredentials(symmetricKey, SecurityAlgorithms.HmacSha256Signature)
 
         Dim claims As New List(Of Claim)
 
@@ -77,7 +77,7 @@ Public Class R_WebAPIUtility
         claims.Add(New Claim("userid", _TokenParameter.UserId))
         ' The handler writes this claim type under the short name "role", which R_ValidateToken
         ' reads back.
-        claims.Add(New Claim("http://schemas.microsoft.com/ws/2008/06/identity/claims/role", _TokenParameter.UserRole))
+        claims.Add(New Claim(ClaimTypes.Role, _TokenParameter.UserRole))
 
         Dim claimIdentity = New ClaimsIdentity(claims, "Custom")
 
