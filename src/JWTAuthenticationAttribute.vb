@@ -135,7 +135,7 @@ Public Class JWTAuthenticationAttribute
         Logger.Log.Debug("end")
     End Sub
 
-    Private Sub CheckAuthorization(actionContext As HttpActionContext, lcRole As String)
+    Private Sub CheckAuthorization(actionContext As HttpActionContext, pcRole As String)
         Dim loEx As New R_Exception
 
         Try
@@ -174,7 +174,7 @@ Public Class JWTAuthenticationAttribute
                 Exit Try
             End If
 
-            If loRolerepo.Actions(lcFullName).Contains(lcRole.ToLower) = False Then
+            If loRolerepo.Actions(lcFullName).Contains(pcRole.ToLower) = False Then
                 loEx.Add("forbidden", "Not Authorized for action " + lcFullName)
                 Exit Try
             End If

@@ -32,7 +32,7 @@ Public Class MISAuthenticationAttribute
                 loEx.Add("01", "Token not found")
                 Exit Try
             End If
-            Dim llcToken As String = actionContext.Request.Headers.Authorization.ToString().Trim
+            Dim lcToken As String = actionContext.Request.Headers.Authorization.ToString().Trim
 
 
             If Not actionContext.Request.Headers.Contains("CompanyId") Then
@@ -42,7 +42,7 @@ Public Class MISAuthenticationAttribute
 
             loParameter.CoId = actionContext.Request.Headers.GetValues("CompanyId").First().Trim()
 
-            Dim loResult As R_TokenManager.R_TokenCredential = R_TokenManager.R_ValidateToken(llcToken)
+            Dim loResult As R_TokenManager.R_TokenCredential = R_TokenManager.R_ValidateToken(lcToken)
 
             If loResult.Expired Then
                 loEx.Add("03", "Token Expired")

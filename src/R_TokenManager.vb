@@ -4,11 +4,11 @@ Imports System.Security.Claims
 Imports R_Common
 
 Public Class R_TokenManager
-    Private Shared __Secret As String = Configuration.ConfigurationManager.AppSettings("R_TokenManagerSecret")
+    Private Shared _Secret As String = Configuration.ConfigurationManager.AppSettings("R_TokenManagerSecret")
 
     Public Shared Function R_GenerateToken(psCredential As R_TokenCredential) As String
         Dim tokenHandler = New JwtSecurityTokenHandler()
-        Dim key = New SymmetricSecurityKey(Convert.FromBase64String(__Secret))
+        Dim key = New SymmetricSecurityKey(Convert.FromBase64String(_Secret))
         Dim tokenDescriptor As SecurityTokenDescriptor
 
         Dim signingCredentials = New SigningCredentials(key, SecurityAlgorithms.HmacSha256Signature)
@@ -42,7 +42,7 @@ Public Class R_TokenManager
 
         Dim loResult As New R_TokenCredential
 
-        Dim key = New SymmetricSecurityKey(Convert.FromBase64String(__Secret))
+        Dim key = New SymmetricSecurityKey(Convert.FromBase64String(_Secret))
         Dim handler = New JwtSecurityTokenHandler()
 
         Dim lvalidationparam As New TokenValidationParameters

@@ -13,11 +13,11 @@ Public Class R_WebAPIUtility
     Public Shared Function R_GetBase64String(pcParameter As String) As String
         Dim lcResult As String
 
-        Dim lcBase64 As Byte()
+        Dim laBytes As Byte()
         ' Bytes are taken as ASCII, so any caller decoding the result must read it back as ASCII.
-        lcBase64 = System.Text.Encoding.ASCII.GetBytes(pcParameter)
+        laBytes = System.Text.Encoding.ASCII.GetBytes(pcParameter)
 
-        lcResult = Convert.ToBase64String(lcBase64)
+        lcResult = Convert.ToBase64String(laBytes)
 
         Return lcResult
     End Function
@@ -25,11 +25,11 @@ Public Class R_WebAPIUtility
         Dim encoding As New System.Text.ASCIIEncoding()
         ' Key and message are both read as ASCII; a peer checking this hash must build the same
         ' bytes from both strings.
-        Dim lcKey As Byte() = encoding.GetBytes(pcSecretKey)
-        Using hmacsha256 = New HMACSHA256(lcKey)
-            Dim hashmessage As Byte() = encoding.GetBytes(pcMessage)
-            Dim lcHash As Byte() = hmacsha256.ComputeHash(hashmessage)
-            Return Convert.ToBase64String(lcHash)
+        Dim laKey As Byte() = encoding.GetBytes(pcSecretKey)
+        Using hmacsha256 = New HMACSHA256(laKey)
+            Dim laMessage As Byte() = encoding.GetBytes(pcMessage)
+            Dim laHash As Byte() = hmacsha256.ComputeHash(laMessage)
+            Return Convert.ToBase64String(laHash)
         End Using
 
     End Function
@@ -38,58 +38,58 @@ Public Class R_WebAPIUtility
     Public Shared Function R_GetJWT256Token(poPayload As Dictionary(Of String, Object), pcSecretKey As String) As String
         ' Key bytes here are UTF-8 of the raw secret, unlike R_GenerateToken, which uses the
         ' per-company key.
-        Dim sy As New SymmetricSecurityKey(UTF8Encoding.UTF8.GetBytes(pcSecretKey))
-        Dim sign As SigningCredentials = New SigningCredentials(sy, SecurityAlgorithms.HmacSha256Signature)
+        Dim symmetricKey As New SymmetricSecurityKey(UTF8Encoding.UTF8.GetBytes(pcSecretKey))
+        Dim signingCredentials As SigningCredentials = New SigningCredentials(symmetricKey, SecurityAlgorithms.HmacSha256Signature)
 
-        Dim heading As JwtHeader = New JwtHeader(sign)
+        Dim header As JwtHeader = New JwtHeader(signingCredentials)
         ' The header built from the credentials carries the algorithm URI, so it is set to the
         ' short JWT name HS256.
-        heading("alg") = "HS256"
+        header("alg") = "HS256"
         Dim jwtPayload As New JwtPayload()
         For Each loItemDictionary In poPayload
             jwtPayload.Add(loItemDictionary.Key, loItemDictionary.Value)
         Next
-        Dim singJwt As New JwtSecurityToken(heading, jwtPayload)
+        Dim signedJwt As New JwtSecurityToken(header, jwtPayload)
         Dim handler As New JwtSecurityTokenHandler()
         Dim lcToken As String
 
-        lcToken = handler.WriteToken(singJwt)
+        lcToken = handler.WriteToken(signedJwt)
 
         Return lcToken.Trim()
 
     End Function
 
-    Public Shared Function R_GenerateToken(_TokenParameter As R_TokenGeneratorParameter) As String
+    Public Shared Function R_GenerateToken(psTokenParameter As R_TokenGeneratorParameter) As String
         Dim lcToken As String
         Dim symmetricKey As SymmetricSecurityKey
         Dim tokenHandler As JwtSecurityTokenHandler
-        Dim signInCredential As SigningCredentials
+        Dim signingCredential As SigningCredentials
 
         ' The key must be built exactly as in R_ValidateToken (same secret, company, user and
         ' Encoding.Default), or no issued token will validate.
-        symmetricKey = New SymmetricSecurityKey(Encoding.Default.GetBytes(GetCompanyUserSecretKey(_TokenParameter.SecretCode, _TokenParameter.CoId, _TokenParameter.UserId)))
+        symmetricKey = New SymmetricSecurityKey(Encoding.Default.GetBytes(GetCompanyUserSecretKey(psTokenParameter.SecretCode, psTokenParameter.CoId, psTokenParameter.UserId)))
         tokenHandler = New JwtSecurityTokenHandler()
-        signInCredential = New SigningCredentials(symmetricKey, SecurityAlgorithms.HmacSha256Signature)
+        signingCredential = New SigningCredentials(symmetricKey, SecurityAlgorithms.HmacSha256Signature)
 
         Dim claims As New List(Of Claim)
 
-        claims.Add(New Claim("coid", _TokenParameter.CoId))
-        claims.Add(New Claim("userid", _TokenParameter.UserId))
+        claims.Add(New Claim("coid", psTokenParameter.CoId))
+        claims.Add(New Claim("userid", psTokenParameter.UserId))
         ' The handler writes this claim type under the short name "role", which R_ValidateToken
         ' reads back.
-        claims.Add(New Claim(ClaimTypes.Role, _TokenParameter.UserRole))
+        claims.Add(New Claim(ClaimTypes.Role, psTokenParameter.UserRole))
 
         Dim claimIdentity = New ClaimsIdentity(claims, "Custom")
 
         Dim secTokenDesc As New SecurityTokenDescriptor With {
-            .Audience = _TokenParameter.TokenAudience,
-            .Issuer = _TokenParameter.TokenIssuer,
+            .Audience = psTokenParameter.TokenAudience,
+            .Issuer = psTokenParameter.TokenIssuer,
             .Subject = claimIdentity,
             .NotBefore = DateTime.UtcNow,
-            .Expires = R_GetExpiredDate(_TokenParameter.ExpiredMode,
-                                        _TokenParameter.ExpiredValue,
+            .Expires = R_GetExpiredDate(psTokenParameter.ExpiredMode,
+                                        psTokenParameter.ExpiredValue,
                                         DateTime.UtcNow),
-            .SigningCredentials = signInCredential
+            .SigningCredentials = signingCredential
             }
 
         Dim securityToken As SecurityToken
@@ -108,20 +108,20 @@ Public Class R_WebAPIUtility
         Return pcSecretKey.Trim() + pcCoId.Trim().ToLower() + pcUserId.Trim().ToLower()
     End Function
 
-    Public Shared Function R_ValidateToken(_TokenParameter As R_TokenValidatorParameter) As R_TokenValidatorResult
+    Public Shared Function R_ValidateToken(psTokenParameter As R_TokenValidatorParameter) As R_TokenValidatorResult
         Dim symmetricKey As SymmetricSecurityKey
         Dim tokenHandler As JwtSecurityTokenHandler
         Dim loReturn As R_TokenValidatorResult
         Dim loParameter As TokenValidationParameters
         Dim loToken As JwtSecurityToken
 
-        symmetricKey = New SymmetricSecurityKey(Encoding.Default.GetBytes(GetCompanyUserSecretKey(_TokenParameter.SecretCode, _TokenParameter.CoId, _TokenParameter.UserId)))
+        symmetricKey = New SymmetricSecurityKey(Encoding.Default.GetBytes(GetCompanyUserSecretKey(psTokenParameter.SecretCode, psTokenParameter.CoId, psTokenParameter.UserId)))
         tokenHandler = New JwtSecurityTokenHandler()
 
 
         loParameter = New TokenValidationParameters() With {
-            .ValidAudience = _TokenParameter.TokenAudience,
-            .ValidIssuer = _TokenParameter.TokenIssuer,
+            .ValidAudience = psTokenParameter.TokenAudience,
+            .ValidIssuer = psTokenParameter.TokenIssuer,
             .IssuerSigningKey = symmetricKey
         }
 
@@ -130,7 +130,7 @@ Public Class R_WebAPIUtility
 
         ' ValidateToken throws when the signature, issuer, audience or lifetime check fails, so
         ' execution only continues for an accepted token.
-        tokenHandler.ValidateToken(token:=_TokenParameter.TokenString, validationParameters:=loParameter, validatedToken:=loToken)
+        tokenHandler.ValidateToken(token:=psTokenParameter.TokenString, validationParameters:=loParameter, validatedToken:=loToken)
 
         Dim loFirstClaim As Claim
 
@@ -154,23 +154,23 @@ Public Class R_WebAPIUtility
         Return loReturn
     End Function
 
-    Public Shared Function R_GetExpiredDate(peExpiredMode As R_ExpiredMode, lnExpiredValue As Integer, ldFrom As DateTime) As DateTime
+    Public Shared Function R_GetExpiredDate(peExpiredMode As R_ExpiredMode, pnExpiredValue As Integer, pdFrom As DateTime) As DateTime
         Select Case peExpiredMode
             Case R_ExpiredMode.Minutes
-                Return ldFrom.AddMinutes(lnExpiredValue)
+                Return pdFrom.AddMinutes(pnExpiredValue)
             Case R_ExpiredMode.Hours
-                Return ldFrom.AddHours(lnExpiredValue)
+                Return pdFrom.AddHours(pnExpiredValue)
             Case R_ExpiredMode.Days
-                Return ldFrom.AddDays(lnExpiredValue)
+                Return pdFrom.AddDays(pnExpiredValue)
             Case R_ExpiredMode.Weeks
                 ' Weeks are counted as days. For example, 2 weeks adds 14 days.
-                Return ldFrom.AddDays(lnExpiredValue * 7)
+                Return pdFrom.AddDays(pnExpiredValue * 7)
             Case R_ExpiredMode.Months
                 ' AddMonths keeps the day where possible and otherwise uses the month's last day.
                 ' For example, Jan 31 plus 1 month gives the end of February.
-                Return ldFrom.AddMonths(lnExpiredValue)
+                Return pdFrom.AddMonths(pnExpiredValue)
             Case R_ExpiredMode.Years
-                Return ldFrom.AddYears(lnExpiredValue)
+                Return pdFrom.AddYears(pnExpiredValue)
         End Select
 
         ' An unlisted mode gives the default DateTime, which is DateTime.MinValue.

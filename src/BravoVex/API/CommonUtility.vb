@@ -440,23 +440,23 @@ Public Class CommonUtility
         Return loNV
     End Function
 
-    Public Shared Function BuildFormPost(loPar As Specialized.NameValueCollection, pcUrl As String) As String
+    Public Shared Function BuildFormPost(poPar As Specialized.NameValueCollection, pcUrl As String) As String
         ' Loop through the Querystring Collection
         Dim loStringBuilder As New StringBuilder()
-        For Each lcKey In loPar
-            loStringBuilder.AppendFormat("<input type='hidden' name='{0}' value='{1}' />", HttpUtility.HtmlAttributeEncode(lcKey), HttpUtility.HtmlAttributeEncode(loPar(lcKey)))
+        For Each lcKey In poPar
+            loStringBuilder.AppendFormat("<input type='hidden' name='{0}' value='{1}' />", HttpUtility.HtmlAttributeEncode(lcKey), HttpUtility.HtmlAttributeEncode(poPar(lcKey)))
         Next
 
         Return BuildFormPost(loStringBuilder.ToString, pcUrl)
     End Function
 
-    Public Shared Function BuildFormPost(lcPar As String, pcUrl As String) As String
+    Public Shared Function BuildFormPost(pcPar As String, pcUrl As String) As String
         ' Build the Html String
         Dim loStringBuilder As New StringBuilder()
         loStringBuilder.Append("<html>")
         loStringBuilder.AppendFormat("<body onload='document.forms[""form""].submit()'>")
         loStringBuilder.AppendFormat("<form name='form' action='{0}' method='post'>", HttpUtility.HtmlAttributeEncode(pcUrl))
-        loStringBuilder.Append(lcPar)
+        loStringBuilder.Append(pcPar)
         loStringBuilder.Append("</form></body></html>")
 
         Return loStringBuilder.ToString
