@@ -60,8 +60,8 @@ Public Class MISAuthenticationAttribute
                     Exit Try
                 End If
 
-                CType(actionContext.ActionArguments, Dictionary(Of String, Object)).Item("userid") = loParameter.UserId.Trim
-                CType(actionContext.ActionArguments, Dictionary(Of String, Object)).Item("encryptkey") = loResult.EncryptKey.Trim
+                actionContext.ActionArguments("userid") = loParameter.UserId.Trim
+                actionContext.ActionArguments("encryptkey") = loResult.EncryptKey.Trim
                 actionContext.Request.Properties(GetType(MISAuthenticationAttribute).FullName) = New Dictionary(Of String, Object)(actionContext.ActionArguments)
 
 

@@ -45,13 +45,11 @@ Public Class R_TokenManager
         Dim key = New SymmetricSecurityKey(Convert.FromBase64String(_Secret))
         Dim handler = New JwtSecurityTokenHandler()
 
-        Dim lvalidationparam As New TokenValidationParameters
-        lvalidationparam.RequireExpirationTime = True
-        lvalidationparam.ValidateIssuer = False
-        lvalidationparam.ValidateAudience = False
-        lvalidationparam.IssuerSigningKey = key
-
-        Dim validationParameters = lvalidationparam
+        Dim validationParameters As New TokenValidationParameters
+        validationParameters.RequireExpirationTime = True
+        validationParameters.ValidateIssuer = False
+        validationParameters.ValidateAudience = False
+        validationParameters.IssuerSigningKey = key
 
         Dim jsecToken As JwtSecurityToken = Nothing
         handler.ValidateToken(poToken, validationParameters, jsecToken)

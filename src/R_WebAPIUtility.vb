@@ -132,15 +132,10 @@ Public Class R_WebAPIUtility
         ' execution only continues for an accepted token.
         tokenHandler.ValidateToken(token:=psTokenParameter.TokenString, validationParameters:=loParameter, validatedToken:=loToken)
 
-        Dim loFirstClaim As Claim
-
-
         ' When no token comes back, the result keeps its structure defaults: Nothing strings and
         ' DateTime.MinValue dates.
         If loToken IsNot Nothing Then
             With loToken
-                loFirstClaim = .Claims().FirstOrDefault()
-
                 ' The claims are read from the raw token, so the short names "coid", "userid" and
                 ' "role" are used. Matching ignores case.
                 loReturn.CoId = .Claims().Where(Function(x) x.Type.Equals("coid", StringComparison.InvariantCultureIgnoreCase)).Select(Function(x) x.Value).FirstOrDefault()

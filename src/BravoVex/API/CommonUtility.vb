@@ -750,17 +750,10 @@ Public Class CommonUtility
 
 #End Region
 
-#Region "DEFAULT CLASSES"
-    Private Shared Function GetDefault(Of T)() As T
-        Return Nothing
-    End Function
-#End Region
-
 #Region "Convert Object"
 
     Public Shared Function ConvertFormCollectionToModel(Of T)(ByVal poPar As Specialized.NameValueCollection, Optional ByVal poMapper As Specialized.NameValueCollection = Nothing) As T
-        Dim loObject As T = GetDefault(Of T)
-        loObject = Activator.CreateInstance(Of T)
+        Dim loObject As T = Activator.CreateInstance(Of T)
         Dim laKeys() As String = poPar.AllKeys
         For i = 0 To laKeys.Length - 1
             Dim lcKey As String = laKeys(i)
